@@ -133,10 +133,10 @@ Public Class GatewayPagSeguro
                                 SharedFunctions.SendEmailToManager(PortalID, ObjOrder.OrderNumber, ObjOrder, "paymentOK.email")
                             End If
                         Else
-                            ' Any notification for an order that is already placed lands here,
-                            ' whatever its status; the check against 30 keeps the stock reversal
-                            ' from running more than once.
-                            If ObjOrder.OrderStatusID <> 30 Then
+                            ' A later notification for an order that is already placed reverses
+                            ' its stock only when the status maps to 30; the check against 30 keeps
+                            ' the stock reversal from running more than once.
+                            If ObjOrder.OrderStatusID <> 30 AndAlso orderStatusID = 30 Then
                                 objProductsController.RemoveModelQtyTrans(ObjOrder.OrderID)
                                 ObjOrder.OrderStatusID = 30 ' Voltando a recuperar o EstoqueEsto estático agora...
                                 objOrderController.UpdateObjOrder(ObjOrder)
@@ -218,14 +218,14 @@ Public Class GatewayPagSeguro
             ' writes one byte per character.
             webReq.ContentLength = _PostData.Length
             webReq.ContentType = "application/x-www-form-urlencoded"
-            Dim myWriter As System.IO.StreamWriter = _
+            Using myWriter As System.IO.StreamWriter = _
                                 New System.IO.StreamWriter(webReq.GetRequestStream(), System.Text.Encoding.GetEncoding("ISO-8859-1"))
-            myWriter.Write(_PostData)
-            myWriter.Close()
-            Dim sr As System.IO.StreamReader = _
-                                New System.IO.StreamReader(webReq.GetResponse().GetResponseStream(), System.Text.Encoding.GetEncoding("ISO-8859-1"))
-            result = sr.ReadToEnd()
-            sr.Close()
+                myWriter.Write(_PostData)
+            End Using
+            Using webResp As WebResponse = webReq.GetResponse(), sr As System.IO.StreamReader = _
+                                New System.IO.StreamReader(webResp.GetResponseStream(), System.Text.Encoding.GetEncoding("ISO-8859-1"))
+                result = sr.ReadToEnd()
+            End Using
         Catch ex As Exception
             UpdateLog("AutoResponse ValidaUOL ERROR: " & ex.Message)
         Finally

@@ -56,14 +56,17 @@ Public Class GatewayTests
     End Sub
 
     <Fact>
-    Public Sub PaidNotificationPlacesTheOrderThenARepeatReversesItOnce()
+    Public Sub PaidNotificationPlacesTheOrderThenARefundReversesItOnce()
         Dim log As String = Notify("PAID", 3, "7")
         Assert.True(order.OrderIsPlaced)
         Assert.Equal(45, order.OrderStatusID)
         Assert.Equal("00-00000-00007-20261201", order.OrderNumber)
         Assert.Contains("mail to client client@example.com: paymentOK.email 00-00000-00007-20261201", log)
         Assert.Contains("mail to manager: paymentOK.email", log)
-        log &= Notify("PAID", 3, "7") & Notify("PAID", 3, "7")
+        log &= Notify("AVAILABLE", 4, "7")
+        Assert.Equal(45, order.OrderStatusID)
+        Assert.DoesNotContain("stock reversed", log)
+        log &= Notify("REFUNDED", 7, "7") & Notify("REFUNDED", 7, "7")
         Assert.Equal(30, order.OrderStatusID)
         Assert.Equal(1, Count(log, "stock updated: order 7"))
         Assert.Equal(1, Count(log, "stock reversed: order 7"))
