@@ -74,34 +74,34 @@ Public Class GatewayPagSeguro
 
                 Dim objUOLAccount As New AccountCredentials(strEmailCobranca, strToken)
                 'Verificando se a notificação para uma transação
-                Dim notification1 = Request.Form("notificationCode")
+                Dim notificationCode = Request.Form("notificationCode")
                 UpdateLog("PagSeguroID " & strEmailCobranca)
-                UpdateLog("notification1 " & notification1)
+                UpdateLog("notificationCode " & notificationCode)
                 ' Only whether the token is set is logged, never its value.
                 UpdateLog("Token " & If(String.IsNullOrEmpty(strToken), "(empty)", "(set)"))
 
                 ' Posts without a notificationCode are logged and otherwise ignored.
-                If Not String.IsNullOrEmpty(notification1) Then
+                If Not String.IsNullOrEmpty(notificationCode) Then
                     ' Asks the provider for the transaction with the stored account, so status
                     ' comes from the provider rather than from the posted fields.
-                    Dim transaction1 = NotificationService.CheckTransaction(objUOLAccount, notification1)
-                    UpdateLog("transaction1 status " & transaction1.TransactionStatus.ToString)
+                    Dim transaction = NotificationService.CheckTransaction(objUOLAccount, notificationCode)
+                    UpdateLog("transaction status " & transaction.TransactionStatus.ToString)
                     Dim orderId As Integer
                     Dim orderStatusID As Integer
 
                     ' Reference must hold the numeric order ID; a non-numeric value throws and is
                     ' handled by the inner Catch, so no order is touched.
-                    orderId = Convert.ToInt32(transaction1.Reference)
+                    orderId = Convert.ToInt32(transaction.Reference)
                     ' Every status except 7 maps to 45, and 7 maps to 30.
-                    If transaction1.TransactionStatus = 1 Then '(1)Aguardando pagamento: o comprador iniciou a transação, mas até o momento o PagSeguro não recebeu nenhuma informação sobre o pagamento;
+                    If transaction.TransactionStatus = 1 Then '(1)Aguardando pagamento: o comprador iniciou a transação, mas até o momento o PagSeguro não recebeu nenhuma informação sobre o pagamento;
                         orderStatusID = 45
-                    ElseIf transaction1.TransactionStatus = 2 Then ' (2)Em análise: o comprador optou por pagar com um cartão de crédito e o PagSeguro está analisando o risco da transação.
+                    ElseIf transaction.TransactionStatus = 2 Then ' (2)Em análise: o comprador optou por pagar com um cartão de crédito e o PagSeguro está analisando o risco da transação.
                         orderStatusID = 45
-                    ElseIf transaction1.TransactionStatus = 3 Then '(3)Aprovado: a transação foi paga pelo comprador e o PagSeguro já recebeu uma confirmação da instituição financeira responsável pelo processamento.
+                    ElseIf transaction.TransactionStatus = 3 Then '(3)Aprovado: a transação foi paga pelo comprador e o PagSeguro já recebeu uma confirmação da instituição financeira responsável pelo processamento.
                         orderStatusID = 45 ' Confirmada
-                    ElseIf transaction1.TransactionStatus = 4 Then '(4)Disponível: a transação foi paga e chegou ao final de seu prazo de liberação sem ter sido retornada e sem que haja nenhuma disputa aberta.
+                    ElseIf transaction.TransactionStatus = 4 Then '(4)Disponível: a transação foi paga e chegou ao final de seu prazo de liberação sem ter sido retornada e sem que haja nenhuma disputa aberta.
                         orderStatusID = 45
-                    ElseIf transaction1.TransactionStatus = 7 Then '(7)Devolvida: o valor da transação foi devolvido para o comprador.
+                    ElseIf transaction.TransactionStatus = 7 Then '(7)Devolvida: o valor da transação foi devolvido para o comprador.
                         orderStatusID = 30
                     Else
                         orderStatusID = 45
@@ -115,7 +115,7 @@ Public Class GatewayPagSeguro
                             ' Stock and placement happen only for statuses 3 and 4 and only while
                             ' the order is not yet placed; setting OrderIsPlaced below keeps a
                             ' repeated notification from updating stock twice.
-                            If transaction1.TransactionStatus = 3 OrElse transaction1.TransactionStatus = 4 Then
+                            If transaction.TransactionStatus = 3 OrElse transaction.TransactionStatus = 4 Then
                                 objProductsController.UpdateStockLevel(ObjOrder.OrderID)
                                 ObjOrder.OrderStatusID = orderStatusID
 
