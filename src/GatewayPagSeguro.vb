@@ -43,14 +43,11 @@ Public Class GatewayPagSeguro
             Dim strToken As String = String.Empty
             Dim strEmailCobranca As String = String.Empty
             Dim strPagina As String = String.Empty
-            Dim result As String = String.Empty
             Dim strGatewaySettings As String = String.Empty
-            Dim confirmationSignal As String = String.Empty
             Dim settings As Hashtable
             Dim objSettingsController As New SettingsController
             Dim objOrderController As New OrderController
             Dim objProductsController As New ProductController
-            Dim transactionCode As String = String.Empty
 
             UpdateLog("AutoResponse HttpMethod: " & Request.HttpMethod)
             For Each Key As String In Request.Form
@@ -163,7 +160,6 @@ Public Class GatewayPagSeguro
         Dim objSettings As New SettingsController
         Dim objOrderController As New OrderController
         Dim objOrder As NB_Store_OrdersInfo
-        Dim objProductsController As New ProductController
         Dim settingText As NB_Store_SettingsTextInfo
         Dim orderid As Integer = -1
         Dim ack As String = ""
